@@ -213,22 +213,35 @@ Module Module1
                 Dim AppDataPath As String = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
                 Dim ConfigPath As String = Path.Combine(AppDataPath, ".paudjateng")
 
-                ShowInfo($"Removing old rapor data from: {targetPath}")
-                ' Deletion starts only after both extracted folders were found above, so a backup
-                ' missing either one leaves existing data untouched.
-                FileHelper.SafeDeleteDirectory(targetPath)
+                ' Old data is moved aside beside its folder and deleted only once the backup's data
+                ' is copied in; if a step fails before that, it is put back.
+                Dim oldDataSuffix = "." & Path.GetFileName(tempExtractPath)
 
-                ShowInfo($"Removing old config data from: {ConfigPath}")
-                FileHelper.SafeDeleteDirectory(ConfigPath)
+                Try
+                    ShowInfo($"Removing old rapor data from: {targetPath}")
+                    ' Deletion starts only after both extracted folders were found above, so a backup
+                    ' missing either one leaves existing data untouched.
+                    FileHelper.ReplaceDirectory(targetPath, targetPath & oldDataSuffix)
 
-                ' Restore data
-                ShowProgress("Restoring rapor data...", 80)
-                ShowInfo($"Copying rapor data to: {targetPath}")
-                FileHelper.CopyDirectory(extractedRaporPath, targetPath)
+                    ShowInfo($"Removing old config data from: {ConfigPath}")
+                    FileHelper.ReplaceDirectory(ConfigPath, ConfigPath & oldDataSuffix)
 
-                ShowProgress("Restoring configuration data...", 90)
-                ShowInfo($"Copying config data to: {ConfigPath}")
-                FileHelper.CopyDirectory(extractedConfigPath, ConfigPath)
+                    ' Restore data
+                    ShowProgress("Restoring rapor data...", 80)
+                    ShowInfo($"Copying rapor data to: {targetPath}")
+                    FileHelper.CopyDirectory(extractedRaporPath, targetPath)
+
+                    ShowProgress("Restoring configuration data...", 90)
+                    ShowInfo($"Copying config data to: {ConfigPath}")
+                    FileHelper.CopyDirectory(extractedConfigPath, ConfigPath)
+                Catch
+                    FileHelper.ReplaceDirectory(targetPath & oldDataSuffix, targetPath)
+                    FileHelper.ReplaceDirectory(ConfigPath & oldDataSuffix, ConfigPath)
+                    Throw
+                End Try
+
+                FileHelper.SafeDeleteDirectory(targetPath & oldDataSuffix)
+                FileHelper.SafeDeleteDirectory(ConfigPath & oldDataSuffix)
 
                 ' Clean up temporary files
                 ShowProgress("Cleaning up temporary files...", 95)

@@ -120,6 +120,7 @@ Public Class RestoreTests
         AssertBackupRestored()
         Assert.False(File.Exists(Path.Combine(raporFolder, "lama.txt")))
         Assert.False(File.Exists(Path.Combine(configFolder, "lama.json")))
+        Assert.Equal(2, Directory.GetFileSystemEntries(homeFolder).Length)
         Assert.Empty(Directory.GetDirectories(tempFolder, "PAUDRestore_*"))
         Assert.Contains($"RaporPAUD stand-in started in {appFolder}", output)
         Assert.Contains("Main application launched successfully!", output)
@@ -167,6 +168,23 @@ Public Class RestoreTests
         Assert.Contains("[ERROR] Configuration data not found in backup!", output)
         Assert.Equal(1, exitCode)
         AssertOldDataUntouched()
+    End Sub
+
+    <Fact>
+    Public Sub FullDiskLeavesOldDataUntouched()
+        WriteFile(Path.Combine(root, "source", "rapor-paud-jateng", "foto.txt"), New String("x"c, 1000000))
+        Dim backup = MakeBackup("PAUDJateng-Backup")
+        Run(root, "mount", "-t", "tmpfs", "-o", "size=256k", "tmpfs", homeFolder)
+        Try
+            WriteOldData()
+            Dim output = RunTool(backup, "target")
+
+            Assert.Contains("[ERROR] Restore failed!", output)
+            AssertOldDataUntouched()
+            Assert.Equal(2, Directory.GetFileSystemEntries(homeFolder).Length)
+        Finally
+            Run(root, "umount", homeFolder)
+        End Try
     End Sub
 
     <Fact>
