@@ -42,12 +42,8 @@ Module Module1
             Dim backupFilePath As String = args(0).Trim(""""c)
             Dim targetPath As String = args(1).Trim(""""c)
 
-            ' Get AppData path for config
-            Dim AppDataPath As String = Environment.GetFolderPath(Environment.SpecialFolder.Personal)
-            Dim RaporPAUDdir As String = Path.Combine(AppDataPath, "Rapor PAUD Jateng")
-
             ShowInfo($"Backup File: {backupFilePath}")
-            ShowInfo($"Target Path: {RaporPAUDdir}")
+            ShowInfo($"Target Path: {targetPath}")
             Console.WriteLine()
 
             ' Check if backup file exists
@@ -68,7 +64,7 @@ Module Module1
             Console.WriteLine()
 
             ' Perform restore
-            Dim restoreSuccess As Boolean = RestoreFromBackup(backupFilePath, RaporPAUDdir)
+            Dim restoreSuccess As Boolean = RestoreFromBackup(backupFilePath, targetPath)
 
             If restoreSuccess Then
                 ShowSuccess("Restore completed successfully!")
@@ -208,8 +204,8 @@ Module Module1
                 ' Remove old directories and files
                 ShowProgress("Removing old data...", 70)
 
-                ' Config lives under the user profile folder, while rapor data lives under the
-                ' Personal (Documents) folder, so the two roots differ on purpose here.
+                ' Config lives under the user profile folder, while rapor data lives at the target
+                ' path that the main application passes, so the two roots differ on purpose here.
                 Dim AppDataPath As String = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
                 Dim ConfigPath As String = Path.Combine(AppDataPath, ".paudjateng")
 

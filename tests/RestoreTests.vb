@@ -10,7 +10,8 @@ Public Class RestoreTests
     Private ReadOnly appFolder As String = Path.Combine(root, "app")
     Private ReadOnly homeFolder As String = Path.Combine(root, "home")
     Private ReadOnly tempFolder As String = Path.Combine(root, "tmp")
-    Private ReadOnly raporFolder As String = Path.Combine(homeFolder, "Rapor PAUD Jateng")
+    Private ReadOnly documentsFolder As String = Path.Combine(homeFolder, "Documents")
+    Private ReadOnly raporFolder As String = Path.Combine(documentsFolder, "Rapor PAUD Jateng")
     Private ReadOnly configFolder As String = Path.Combine(homeFolder, ".paudjateng")
     Private ReadOnly toolPath As String = Path.Combine(appFolder, "PAUDRestorer.exe")
     Private exitCode As Integer
@@ -94,7 +95,7 @@ Public Class RestoreTests
 
     <Fact>
     Public Sub MissingBackupFileIsReported()
-        Dim output = RunTool(Path.Combine(root, "none.enc"), "target")
+        Dim output = RunTool(Path.Combine(root, "none.enc"), raporFolder)
 
         Assert.Contains($"[ERROR] Backup file not found: {Path.Combine(root, "none.enc")}", output)
         Assert.Equal(1, exitCode)
@@ -102,7 +103,7 @@ Public Class RestoreTests
 
     <Fact>
     Public Sub UnprivilegedUserIsRefused()
-        Dim output = Run(root, "setpriv", "--reuid=65534", "--regid=65534", "--clear-groups", "mono", toolPath, MakeBackup("PAUDJateng-Backup"), "target")
+        Dim output = Run(root, "setpriv", "--reuid=65534", "--regid=65534", "--clear-groups", "mono", toolPath, MakeBackup("PAUDJateng-Backup"), raporFolder)
 
         Assert.Contains("[ERROR] PAUDRestorer harus dijalankan sebagai Administrator!", output)
         Assert.DoesNotContain("Starting restore process", output)
@@ -114,13 +115,14 @@ Public Class RestoreTests
         File.Copy(Path.Combine(AppContext.BaseDirectory, "RaporPAUD.exe"), Path.Combine(appFolder, "RaporPAUD.exe"))
         WriteOldData()
 
-        Dim output = RunTool(MakeBackup("PAUDJateng-Backup"), "target")
+        Dim output = RunTool(MakeBackup("PAUDJateng-Backup"), raporFolder)
 
         Assert.Contains("Restore completed successfully!", output)
         AssertBackupRestored()
         Assert.False(File.Exists(Path.Combine(raporFolder, "lama.txt")))
         Assert.False(File.Exists(Path.Combine(configFolder, "lama.json")))
         Assert.Equal(2, Directory.GetFileSystemEntries(homeFolder).Length)
+        Assert.Equal(1, Directory.GetFileSystemEntries(documentsFolder).Length)
         Assert.Empty(Directory.GetDirectories(tempFolder, "PAUDRestore_*"))
         Assert.Contains($"RaporPAUD stand-in started in {appFolder}", output)
         Assert.Contains("Main application launched successfully!", output)
@@ -129,7 +131,7 @@ Public Class RestoreTests
 
     <Fact>
     Public Sub FirstRestoreWithoutMainApplicationRestoresThenReportsIt()
-        Dim output = RunTool(MakeBackup("PAUDJateng-Backup"), "target")
+        Dim output = RunTool(MakeBackup("PAUDJateng-Backup"), raporFolder)
 
         Assert.Contains("Restore completed successfully!", output)
         AssertBackupRestored()
@@ -140,7 +142,7 @@ Public Class RestoreTests
     <Fact>
     Public Sub UnencryptedZipIsRejected()
         WriteOldData()
-        Dim output = RunTool(MakeBackup(Nothing), "target")
+        Dim output = RunTool(MakeBackup(Nothing), raporFolder)
 
         Assert.Contains("[ERROR] Invalid backup file format!", output)
         Assert.Contains("[ERROR] Restore failed!", output)
@@ -151,7 +153,7 @@ Public Class RestoreTests
     <Fact>
     Public Sub OtherPassphraseIsARestoreError()
         WriteOldData()
-        Dim output = RunTool(MakeBackup("another passphrase"), "target")
+        Dim output = RunTool(MakeBackup("another passphrase"), raporFolder)
 
         Assert.Contains("[ERROR] Restore error", output)
         Assert.Contains("[ERROR] Restore failed!", output)
@@ -163,7 +165,7 @@ Public Class RestoreTests
     <Fact>
     Public Sub BackupWithoutConfigLeavesOldDataUntouched()
         WriteOldData()
-        Dim output = RunTool(MakeBackup("PAUDJateng-Backup", withConfig:=False), "target")
+        Dim output = RunTool(MakeBackup("PAUDJateng-Backup", withConfig:=False), raporFolder)
 
         Assert.Contains("[ERROR] Configuration data not found in backup!", output)
         Assert.Equal(1, exitCode)
@@ -177,7 +179,7 @@ Public Class RestoreTests
         Run(root, "mount", "-t", "tmpfs", "-o", "size=256k", "tmpfs", homeFolder)
         Try
             WriteOldData()
-            Dim output = RunTool(backup, "target")
+            Dim output = RunTool(backup, raporFolder)
 
             Assert.Contains("[ERROR] Restore failed!", output)
             AssertOldDataUntouched()
@@ -194,7 +196,7 @@ Public Class RestoreTests
         Dim backup = MakeBackup("PAUDJateng-Backup")
 
         Using running = Process.Start(mainApp, "3")
-            Dim output = RunTool(backup, "target")
+            Dim output = RunTool(backup, raporFolder)
 
             Assert.Contains("Still waiting for main application to close... (0s)", output)
             Assert.Contains("Main application has closed.", output)
