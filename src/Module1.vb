@@ -210,14 +210,16 @@ Module Module1
                 Dim ConfigPath As String = Path.Combine(AppDataPath, ".paudjateng")
 
                 ' Old data is moved aside beside its folder and deleted only once the backup's data
-                ' is copied in; if a step fails before that, it is put back.
+                ' is copied in; if a step fails before that, it is put back. A separator at the end
+                ' of the target path is dropped, so old rapor data is set beside its folder, not in it.
                 Dim oldDataSuffix = "." & Path.GetFileName(tempExtractPath)
+                Dim oldRaporPath = targetPath.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & oldDataSuffix
 
                 Try
                     ShowInfo($"Removing old rapor data from: {targetPath}")
                     ' Deletion starts only after both extracted folders were found above, so a backup
                     ' missing either one leaves existing data untouched.
-                    FileHelper.ReplaceDirectory(targetPath, targetPath & oldDataSuffix)
+                    FileHelper.ReplaceDirectory(targetPath, oldRaporPath)
 
                     ShowInfo($"Removing old config data from: {ConfigPath}")
                     FileHelper.ReplaceDirectory(ConfigPath, ConfigPath & oldDataSuffix)
@@ -231,12 +233,12 @@ Module Module1
                     ShowInfo($"Copying config data to: {ConfigPath}")
                     FileHelper.CopyDirectory(extractedConfigPath, ConfigPath)
                 Catch
-                    FileHelper.ReplaceDirectory(targetPath & oldDataSuffix, targetPath)
+                    FileHelper.ReplaceDirectory(oldRaporPath, targetPath)
                     FileHelper.ReplaceDirectory(ConfigPath & oldDataSuffix, ConfigPath)
                     Throw
                 End Try
 
-                FileHelper.SafeDeleteDirectory(targetPath & oldDataSuffix)
+                FileHelper.SafeDeleteDirectory(oldRaporPath)
                 FileHelper.SafeDeleteDirectory(ConfigPath & oldDataSuffix)
 
                 ' Clean up temporary files

@@ -115,7 +115,8 @@ Public Class RestoreTests
         File.Copy(Path.Combine(AppContext.BaseDirectory, "RaporPAUD.exe"), Path.Combine(appFolder, "RaporPAUD.exe"))
         WriteOldData()
 
-        Dim output = RunTool(MakeBackup("PAUDJateng-Backup"), raporFolder)
+        ' A separator at the end of the target path, as a shell's completion gives it, is accepted.
+        Dim output = RunTool(MakeBackup("PAUDJateng-Backup"), raporFolder & Path.DirectorySeparatorChar)
 
         Assert.Contains("Restore completed successfully!", output)
         AssertBackupRestored()
