@@ -206,8 +206,8 @@ Module Module1
 
                 ' Config lives under the user profile folder, while rapor data lives at the target
                 ' path that the main application passes, so the two roots differ on purpose here.
-                Dim AppDataPath As String = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
-                Dim ConfigPath As String = Path.Combine(AppDataPath, ".paudjateng")
+                Dim userProfilePath As String = Environment.GetFolderPath(Environment.SpecialFolder.UserProfile)
+                Dim ConfigPath As String = Path.Combine(userProfilePath, ".paudjateng")
 
                 ' Old data is moved aside beside its folder and deleted only once the backup's data
                 ' is copied in; if a step fails before that, it is put back. A separator at the end
