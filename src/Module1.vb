@@ -214,6 +214,7 @@ Module Module1
                 ' of the target path is dropped, so old rapor data is set beside its folder, not in it.
                 Dim oldDataSuffix = "." & Path.GetFileName(tempExtractPath)
                 Dim oldRaporPath = targetPath.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & oldDataSuffix
+                Dim oldConfigPath = ConfigPath & oldDataSuffix
 
                 Try
                     ShowInfo($"Removing old rapor data from: {targetPath}")
@@ -222,7 +223,7 @@ Module Module1
                     FileHelper.ReplaceDirectory(targetPath, oldRaporPath)
 
                     ShowInfo($"Removing old config data from: {ConfigPath}")
-                    FileHelper.ReplaceDirectory(ConfigPath, ConfigPath & oldDataSuffix)
+                    FileHelper.ReplaceDirectory(ConfigPath, oldConfigPath)
 
                     ' Restore data
                     ShowProgress("Restoring rapor data...", 80)
@@ -234,12 +235,12 @@ Module Module1
                     FileHelper.CopyDirectory(extractedConfigPath, ConfigPath)
                 Catch
                     FileHelper.ReplaceDirectory(oldRaporPath, targetPath)
-                    FileHelper.ReplaceDirectory(ConfigPath & oldDataSuffix, ConfigPath)
+                    FileHelper.ReplaceDirectory(oldConfigPath, ConfigPath)
                     Throw
                 End Try
 
                 FileHelper.SafeDeleteDirectory(oldRaporPath)
-                FileHelper.SafeDeleteDirectory(ConfigPath & oldDataSuffix)
+                FileHelper.SafeDeleteDirectory(oldConfigPath)
 
                 ' Clean up temporary files
                 ShowProgress("Cleaning up temporary files...", 95)
